@@ -124,8 +124,7 @@ Public Class DataManager
     End Function
 
     Public Function _ConnectionState() As Integer 'ConnectionState
-        mDb._ConnectionState()
-        Return False
+        Return mDb._ConnectionState()
     End Function
 
 End Class

@@ -178,6 +178,10 @@ Namespace Global.IxraLio.UserManagement
 
             Dim isD As Boolean = False
 
+            If mDb._DbDelete("User", "UserName='" & EscapeSql(pUserName) & "' AND UserPassword=Password('" & EscapeSql(pPassword) & "')") = 1 Then
+                isD = True
+            End If
+
             Return isD
 
         End Function

@@ -188,7 +188,7 @@ Public Class ProcessDataManager
         End If
         whereClause &= "DATE(CreateDate)>='" & pDateFrom.Year.ToString() & "." & pDateFrom.Month.ToString() & "." & pDateFrom.Day.ToString() & "'"
 
-        whereClause &= "DATE(CreateDate)<='" & pDateTo.Year.ToString() & "." & pDateTo.Month.ToString() & "." & pDateTo.Day.ToString() & "'"
+        whereClause &= " AND DATE(CreateDate)<='" & pDateTo.Year.ToString() & "." & pDateTo.Month.ToString() & "." & pDateTo.Day.ToString() & "'"
 
 
         TabellenFeldnamen = New String() {"*"}
@@ -393,9 +393,6 @@ Public Class ProcessDataManager
         productData("OrderNr") = pSapOrderNr
         productData("SerialNr") = pSerialNr
         productData("State") = pProductState
-        If Not String.IsNullOrEmpty(pProductState) Then
-            productData("State") = 0
-        End If
 
         Dim tmpSuccess As Integer = Me.mDb._DbInsert(TAB_PRODUCT, productData)
         If tmpSuccess = 1 Then
@@ -643,7 +640,7 @@ Public Class ProcessDataManager
             ' be allocated again.
             ReDim macId(5)
 
-            Dim macIdFields() As String = {"MinValue", "MaxValue", "LastIssue", "PrefixMacId"}
+            Dim macIdFields() As String = {"MinValue", "`MaxValue`", "LastIssue", "PrefixMacId"}
             Dim whereClause As String = "Location = '" & pLocation.ToString() & "'"
 
             Dim dt As DataTable = pDb._DbSelect(True, macIdFields, TAB_MACID, whereClause, String.Empty)
@@ -673,11 +670,10 @@ Public Class ProcessDataManager
 
                     ' Convert the lastIssueInt from int to hex
 
-                    lastIssue = [String].Format("{0:x}", lastIssueInt)
+                    lastIssue = [String].Format("{0:x6}", lastIssueInt)
 
-                    ' "{0:x}" drops leading zeros and can give an odd length. A leading "0" keeps
-                    ' every Substring(i * 2, 2) a whole octet, e.g. 0xABC gives "abc" and then
-                    ' "0abc".
+                    ' "{0:x6}" gives the three counter octets, e.g. 0x100 gives "000100". A
+                    ' leading "0" keeps every Substring(i * 2, 2) a whole octet.
                     If lastIssue.Length Mod 2 = 1 Then
                         lastIssue = "0" & lastIssue
                     End If
@@ -1015,11 +1011,11 @@ Public Class ProcessDataManager
         Dim Parameters As New Hashtable()
 
         ' Hinzufügen des Parameters zum Alternativ Data Array
-        Parameters.Add("Fehlerbeschreibung", vWartungsBericht)
-        Parameters.Add("AuftragNr", "8888888")
-        Parameters.Add("BearbeitungVon", vDatumVon)
-        Parameters.Add("PruefschrankNr", vPruefgeraetNr)
-        Parameters.Add("BearbeiterId", vbearbeiterId)
+        Parameters.Add("ErrorDescription", vWartungsBericht)
+        Parameters.Add("OrderNr", "8888888")
+        Parameters.Add("ServiceBegin", vDatumVon)
+        Parameters.Add("TestCabinetNr", vPruefgeraetNr)
+        Parameters.Add("OperatorId", vbearbeiterId)
         Parameters.Add("Status", "In Bearbeitung")
         Parameters.Add("ServiceArt", "1")
 
@@ -1039,8 +1035,8 @@ Public Class ProcessDataManager
         Dim Parameters As New Hashtable()
 
         ' Hinzufügen des Parameters zum Alternativ Data Array
-        Parameters.Add("Fehlerbeschreibung", vWartungsBericht)
-        Parameters.Add("BearbeitungBis", vDatumBis)
+        Parameters.Add("ErrorDescription", vWartungsBericht)
+        Parameters.Add("ServiceEnd", vDatumBis)
         ' Same text as the last ServiceTicketStateText entry.
         Parameters.Add("Status", "Geschlossen")
 

@@ -378,10 +378,11 @@ Public Class TestResultManager : Inherits Base.BaseObject
     Public Function _GetTestProtocol(pSerialNr As String, pTestMode As _Enums._TestMode) As TestProtocol
         Dim _ReturnValue As TestProtocol = Nothing
 
-        ' Only the newest protocol for that serial and mode is used (StartTime descending), and
+        ' Only the newest protocol for that serial and mode is used (the StartTime column
+        ' descending, not the day-first alias), and
         ' only its header fields are filled. Test case and step rows are not read. Dates come back
         ' as dd.mm.yyyy hh:mm:ss text.
-        Dim _Dt As DataTable = mDb._DbSelect(False, {"CustomSerialNr", "MacId", "OrderNr", "Result", "SerialNr", "DATE_FORMAT(StartTime,'%d.%m.%Y %H:%i:%s') As StartTime", "DATE_FORMAT(StopTime,'%d.%m.%Y %H:%i:%s') As StopTime", "TestCabinetNr", "TestProtId", "MaterialType"}, TAB_TESTPROTOCOL, "SerialNr ='" & _EscapeSqlValue(pSerialNr) & "' AND MaterialType = " & CInt(pTestMode), "StartTime Desc")
+        Dim _Dt As DataTable = mDb._DbSelect(False, {"CustomSerialNr", "MacId", "OrderNr", "Result", "SerialNr", "DATE_FORMAT(StartTime,'%d.%m.%Y %H:%i:%s') As StartTime", "DATE_FORMAT(StopTime,'%d.%m.%Y %H:%i:%s') As StopTime", "TestCabinetNr", "TestProtId", "MaterialType"}, TAB_TESTPROTOCOL, "SerialNr ='" & _EscapeSqlValue(pSerialNr) & "' AND MaterialType = " & CInt(pTestMode), "TestProtocol.StartTime Desc")
         If Not _Dt Is Nothing Then
             If _Dt.Rows.Count > 0 Then
 
@@ -573,7 +574,7 @@ Public Class TestResultManager : Inherits Base.BaseObject
         Dim _Id As Object = mDb._DbSelectSingleValue("Id", TAB_CONSTANT, _Where)
         If _Id Is Nothing Then
             _Where = "GroupName = 'TESTFALL' AND Description = '" & _EscapeSqlValue(pTestcaseDesc) & "'"
-            Dim _BezID As Object = mDb._DbSelectSingleValue("Bezeichnung", TAB_CONSTANT, _Where)
+            Dim _BezID As Object = mDb._DbSelectSingleValue("Description", TAB_CONSTANT, _Where)
             If _BezID Is Nothing Then
                 'INSERT TO DB
                 Dim _HashTable As New Hashtable

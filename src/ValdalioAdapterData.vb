@@ -144,7 +144,7 @@ Public Class ValdalioAdapterData
             Return lst
         End If
         Dim aL As ArrayList = New ArrayList
-        aL = mDbManager._DbSelect(True, "MappingId", "artadapterzuord", whereString, String.Empty)
+        aL = mDbManager._DbSelect(True, "AdapterId", "artadapterzuord", whereString, String.Empty)
         For i = 0 To aL.Count - 1
             aL(i) = aL(i).ToString().Split("_"c)(0)
         Next
@@ -546,7 +546,7 @@ Public Class ValdalioAdapterData
 
         If DataRowOberTeil Is Nothing Then
             Dim ht As New Hashtable()
-            ht("Anzahl") = 1
+            ht("Anzahl") = pAnzahl
             ht("AdapterNr") = pAdapterNr
             ht("Bezeichnung") = pBezeichnung
             ht("AdapterId") = pAdapterNr.Substring(2)
@@ -578,7 +578,7 @@ Public Class ValdalioAdapterData
         Dim DataRowUnterTeil As DataRow = _GetUnterteil(UnterteilId)
         If DataRowUnterTeil Is Nothing Then
             Dim ht As New Hashtable()
-            ht("Anzahl") = 1
+            ht("Anzahl") = pAnzahl
             ht("AdapterNr") = pAdpaterNr
             ht("Bezeichnung") = pBezeichnung
             ht("Typ") = pModulTyp
@@ -633,6 +633,7 @@ Public Class ValdalioAdapterData
                     ht.Clear()
                     ht("ArtNr") = pArtNr
                     ht("MappingId") = ArtAdapterZuord
+                    ht("AdapterId") = pOberteilId
                     mDbManager._DbInsert("ArtAdapterZuord", ht)
                 End If
 

@@ -43,6 +43,8 @@ Public Class UserManagerTests
         Dim um = NewUsers("Neu", "NU", "nu-a")
         Assert.True(um._IsUser("nu-a", "1234"))
         Assert.Equal("Neu", um._GetDepartment(um._GetUserId("nu-a")))
+        ' The column holds 40 letters: nothing is written, so the answer is False.
+        Assert.False(um._AddUser(New String("n"c, 45), "nu@ixralio.test", "Neu"))
     End Sub
 
     <Fact>

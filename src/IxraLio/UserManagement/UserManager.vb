@@ -138,7 +138,7 @@ Namespace Global.IxraLio.UserManagement
             userhash.Add("UserPassword", "Password('1234')")
             userhash.Add("GroupId", groupId)
             userhash.Add("Email", pEmail)
-            isInst = mDb._DbInsert("user", userhash)
+            isInst = mDb._DbInsert("user", userhash) = 1
 
             Return isInst
 

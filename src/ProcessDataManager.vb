@@ -1058,7 +1058,7 @@ Public Class ProcessDataManager
         _GetServiceTicketUebersicht = Nothing
 
         Dim tabFieldnames() As String = {"TestCabinetNr As PruefschrankNr", "SapOrder.OrderNr As AuftragNr", "ArtNr", "ErrorDescription As Fehlerbeschreibung", _
-                                         "Cause As Fehlerart", "Action As Bearbeitungsprotokoll", "CreateDate As ErfassungsDatum", "ServiceBegin As BearbeitungBis"}
+                                         "Cause As Fehlerart", "Action As Bearbeitungsprotokoll", "CreateDate As ErfassungsDatum", "ServiceEnd As BearbeitungBis"}
         Dim whereClause As String = String.Empty
         ' The two tables are joined through this condition. whereClause is therefore never empty,
         ' and every later filter is joined with AND.

@@ -74,6 +74,8 @@ Public Class ProcessDataTests
         Assert.Equal(1, dt.Rows.Count)
         Assert.Equal(New Object() {62, 51900, "A-519", "Fehler U"}, dt.Rows(0).ItemArray.Take(4).ToArray())
         Assert.Equal(3, pd._GetServiceTicketUebersicht("", "", "Werk U").Rows.Count)
+        pd.sendeAbschliessenTicket(id + 3, "Kabel", "getauscht", "2026-09-06 11:00:00", "8", "Geschlossen", "3")
+        Assert.Equal(#9/6/2026 11:00#, pd._GetServiceTicketUebersicht("Geschlossen", "2026-09-06", "Werk U").Rows(0)("BearbeitungBis"))
     End Sub
 
     <Fact>

@@ -478,7 +478,7 @@ Public Class TestResultManager : Inherits Base.BaseObject
         ' gives "...3.5". The time part of both arguments is ignored.
         Dim _StrDateUntil As String = pDateUntil.Year.ToString & "." & pDateUntil.Month.ToString & "." & pDateUntil.Day
         Dim _StrDateFrom As String = pDateFrom.Year.ToString & "." & pDateFrom.Month.ToString & "." & pDateFrom.Day
-        _Where = _Where & "StartTime >='" & _StrDateFrom & "' AND StartTime <= '" & _StrDateUntil & "'"
+        _Where = _Where & "StartTime >='" & _StrDateFrom & "' AND DATE(StartTime) <= '" & _StrDateUntil & "'"
         ' ModulTyp is selected as an empty placeholder so that the loop below can fill it per row.
         Dim _Result As DataTable = mDb._DbSelect(False, {"TestProtId", "SapOrder.OrderNr", "ArtNr", "'' As ModulTyp", "Amount As Menge", "StartTime as Start", "StopTime as Stop", "Result", "DATE(StartTime) As Datum", "TestProtocol.MaterialType As MatType"}, "SapOrder, TestProtocol", _Where, _OrderBy)
 

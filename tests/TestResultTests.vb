@@ -104,6 +104,9 @@ Public Class TestResultTests
         Assert.Equal({"HFT-EINSTUFIG", "FT", "FT"}, labels(trm._GetTestResult("", "21", "", #11/1/2026#, #11/30/2026#)))
         Dim byOrder = trm._GetTestResult("", "", "61033", #11/1/2026#, #11/30/2026#)
         Assert.Equal(New Object() {"R621", 61033, "A-633", "FT", 6}, byOrder.Rows(0).ItemArray.Take(5).ToArray())
+        ' The until day is included whole, so a report of one day holds what was started after midnight.
+        add(61033, 23, 1, #12/2/2026 09:00#)
+        Assert.Equal(1, trm._GetTestResult("Werk S", "", "", #12/2/2026#, #12/2/2026#).Rows.Count)
         Assert.Equal({"R321", "R421", "R621"}, trm._GetTestResult("21", 11, 2026).Rows.Cast(Of DataRow).Select(Function(r) r("TestProtId").ToString()))
         Assert.Equal(1, trm._GetTestResult("22", 11, 2026).Rows.Count)
         Assert.Empty(trm._GetTestResult("21", 10, 2026).Rows)

@@ -35,6 +35,10 @@ Public Class ProcessDataManager
     ''' </summary>
     Private mIssuedMacId As ArrayList = New ArrayList()
 
+    ' Taken by _CreateMacId of every instance in this process while it reads and moves the pool
+    ' and the range.
+    Private Shared ReadOnly mMacIdLock As New Object
+
 
 #End Region ' LOKALE VARIABLEN
 
@@ -625,7 +629,7 @@ Public Class ProcessDataManager
         '** CAUTION
         ' Not synchronized with other processes, may cause problems, may run in synchro locking fashion
         ' Allows parallel processing by different workplaces without locking ressource
-        SyncLock macId
+        SyncLock mMacIdLock
 
             ' Check id pool
             macId = _GetMacIdFromPool(pDb, pLocation)
@@ -710,10 +714,13 @@ Public Class ProcessDataManager
     ''' <summary>
     ''' Gets a mac id as string array
     ''' </summary>
-    ''' <returns>MacID as string array</returns>
+    ''' <returns>MacID as string array, Nothing when none can be issued</returns>
     Public Function _GetMacId(Optional pLocation As _Enums._Location = _Enums._Location.OPP) As String()
         Dim macId = _CreateMacId(Me.mDb, pLocation)
         Dim macStr As String = String.Empty
+        If macId Is Nothing Then
+            Return Nothing
+        End If
 
         For i As Integer = 0 To macId.Length - 1
             macStr += macId(i)
@@ -740,6 +747,9 @@ Public Class ProcessDataManager
 
         Dim macId = _CreateMacId(Me.mDb, pLocation)
         Dim macStr As String = String.Empty
+        If macId Is Nothing Then
+            Return Nothing
+        End If
 
         For i As Integer = 0 To macId.Length - 1
             macStr += macId(i)

@@ -178,6 +178,26 @@ Public Class ProcessDataTests
     End Sub
 
     <Fact>
+    Sub MacIdsOfTwoThreadsAndAUsedUpRange()
+        Dim dm = NewDataManager()
+        dm._Insert("INSERT INTO MacId VALUES ('STOD', '00-00-00', '00-00-32', '00-00-00', '02-00-01')")
+        Dim ids As New Concurrent.ConcurrentBag(Of String)
+        Dim draw = Sub()
+                       Dim pd = NewDataManager()._ProcessDataManager
+                       For i As Integer = 1 To 25
+                           ids.Add(pd._GetMacIdAsString(_Location.STOD))
+                       Next
+                   End Sub
+        Dim threads = {New Threading.Thread(draw), New Threading.Thread(draw)}
+        For Each t In threads : t.Start() : Next
+        For Each t In threads : t.Join() : Next
+        ' The range holds 50 ids: each is issued once, then none is left.
+        Assert.Equal(50, ids.Distinct().Count())
+        Assert.Null(dm._ProcessDataManager._GetMacId(_Location.STOD))
+        Assert.Null(dm._ProcessDataManager._GetMacIdAsString(_Location.STOD))
+    End Sub
+
+    <Fact>
     Sub TestCabinetsAndOrders()
         Dim dm = NewDataManager()
         Dim pd = dm._ProcessDataManager

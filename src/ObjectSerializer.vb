@@ -7,10 +7,10 @@ Public Class ObjectSerializer
     Public Sub Save(ByVal pObject As Object, ByVal pFileName As String)
 
         Dim formatter As IFormatter = New BinaryFormatter()
-        Dim stream As Stream = New FileStream(pFileName, FileMode.Append, FileAccess.Write)
+        Using stream As Stream = New FileStream(pFileName, FileMode.Create, FileAccess.Write)
 
-        formatter.Serialize(stream, pObject)
-        stream.Close()
+            formatter.Serialize(stream, pObject)
+        End Using
 
     End Sub
 
@@ -18,10 +18,10 @@ Public Class ObjectSerializer
 
         Dim formatter As IFormatter = New BinaryFormatter()
         Dim objectLoaded As Object
-        Dim stream As Stream = New FileStream(pFileName, FileMode.Open, FileAccess.Read)
+        Using stream As Stream = New FileStream(pFileName, FileMode.Open, FileAccess.Read)
 
-        objectLoaded = formatter.Deserialize(stream)
-        stream.Close()
+            objectLoaded = formatter.Deserialize(stream)
+        End Using
 
         Return objectLoaded
 

@@ -64,6 +64,11 @@ Public Class TestResultTests
         Assert.True(File.Exists(SaveDir & "Files\61030_" & serial & "_1_0.OBJ"))
         Assert.False(File.Exists(SaveDir & "61030_" & serial & "_1_1.OBJ"))
         Assert.Equal(2, CInt(dm._SelectSingleValue("COUNT(*)", "TestcaseResult", "TestProtId='" & p.TestProtocolId & "'")))
+        ' Saving to a file that holds an object replaces it.
+        Dim serializer As New ObjectSerializer
+        serializer.Save("alt", SaveDir & serial & ".OBJ")
+        serializer.Save("neu", SaveDir & serial & ".OBJ")
+        Assert.Equal("neu", serializer.Load(SaveDir & serial & ".OBJ"))
     End Sub
 
     <Fact>

@@ -239,7 +239,8 @@ Public Class TestResultManager : Inherits Base.BaseObject
                     If _Teststep(_Teststep.Length - 1) = "," Then
                         _Teststep = _Teststep.Substring(0, _Teststep.Length - 1)
                     End If
-                    i = mDb._DbInsert(_Teststep)
+                    ' A protocol whose cases have no step rows has no step statement to run.
+                    If pResult.TeststepResults.Rows.Count > 0 Then i = mDb._DbInsert(_Teststep)
                     If i = -1 Then
                         Return False
                     End If
@@ -327,7 +328,7 @@ Public Class TestResultManager : Inherits Base.BaseObject
                     If _Teststep(_Teststep.Length - 1) = "," Then
                         _Teststep = _Teststep.Substring(0, _Teststep.Length - 1)
                     End If
-                    i = mDb._DbInsert(_Teststep)
+                    If pResult.TeststepResults.Rows.Count > 0 Then i = mDb._DbInsert(_Teststep)
                     If i = -1 Then
                         SaveTestResultToFile(pResult)
                         Return True

@@ -47,6 +47,12 @@ Public Class TestResultTests
         Dim steps = dm._Select(New String() {"TeststepDescId", "ActualValue", "MustValueMin", "Result", "UnitId", "DataType"}, "TeststepResult", "TestcaseId='" & p.TestProtocolId & "0'", Nothing)
         Assert.Equal(New Object() {IdCreator._CreateID("Spannung").ToString(), "3.3", "3.1", 0, "V", 9}, steps.Rows(0).ItemArray)
         Assert.False(NewDataManager(DownConStr)._TestResultManager._SaveTestResultToDb(NewProtocol("SN-29", #12/16/2026 08:00#, 61029)))
+        ' A case without steps is stored too.
+        Dim q As New TestProtocol
+        q._SetTestProtocol(61029, "SN-29b", 11, #12/16/2026 08:00#, "", "", _TestMode.FT)
+        q.TestcaseResults.Rows.Add(q.TestProtocolId, "901", "0", q.TestProtocolId & "0")
+        Assert.True(dm._TestResultManager._SaveTestResultToDb(q))
+        Assert.Equal(1, CInt(dm._SelectSingleValue("COUNT(*)", "TestcaseResult", "TestProtId='" & q.TestProtocolId & "'")))
     End Sub
 
     <Fact>

@@ -39,9 +39,9 @@ Public Class TestResultManager : Inherits Base.BaseObject
         ' If anything in this block fails, including a missing key or value, the save directory
         ' falls back to C:\TestResults\. In that case the folder is not created here.
         Try
-            Dim _Key As RegistryKey = Registry.LocalMachine.OpenSubKey("SOFTWARE\ValdalioSetup")
-            mSaveDir = _Key.GetValue("MTS_SAVEDIR").ToString
-            _Key.Close()
+            Using _Key As RegistryKey = Registry.LocalMachine.OpenSubKey("SOFTWARE\ValdalioSetup")
+                mSaveDir = _Key.GetValue("MTS_SAVEDIR").ToString
+            End Using
             If mSaveDir = "" Then
                 mSaveDir = "C:\TestResults\"
             End If

@@ -84,10 +84,14 @@ Imports IxraLio.MLibExceptions
                                       ByVal pMustValueMax As String, ByVal pUnitId As String, _
                                       pResult As _Enums._ResultValue, ByVal pDataType As _Enums._DataType)
 
-            ' The case id is the protocol id plus the current number of case rows, so the ids run
+            ' A step joins the case of pTestcaseDescId where that case is already in the table.
+            ' A new case id is the protocol id plus the current number of case rows, so the ids run
             ' 0, 1, 2… after the protocol id. For example, protocol id "9007" with 3 rows gives
             ' "90073".
             Dim NewTestcaseId As String = Me.TestProtocolId & Me.TestcaseResults.Rows.Count.ToString
+            For Each CaseRow As DataRow In Me.TestcaseResults.Rows
+                If CaseRow.Item("TestcaseDescId").ToString = pTestcaseDescId Then NewTestcaseId = CaseRow.Item("TestcaseId").ToString
+            Next
 
             If Me.TestcaseResults.Rows.Find(NewTestcaseId) Is Nothing Then
                 Dim newRow As DataRow = TestcaseResults.NewRow()

@@ -25,6 +25,10 @@ Public Class TestResultTests
         p._AddTestStepResult("901", "Spannung", "3,3", "3,1", "3,5", "V", _ResultValue.Ok, _DataType._Double)
         p._AddTestStepResult("902", "LED", "0", "1", "1", "", _ResultValue.LedError, _DataType._Boolean)
         p._AddTestStepResult("903", "Strom", "9", "1", "2", "A", _ResultValue.ToleranceError, _DataType._Double)
+        ' A second step of case 903 joins that case.
+        p._AddTestStepResult("903", "Strom 2", "1", "1", "2", "A", _ResultValue.Ok, _DataType._Double)
+        Assert.Equal(3, p.TestcaseResults.Rows.Count)
+        Assert.Equal(p.TestProtocolId & "2", p.TeststepResults.Rows(3)("TestcaseId"))
         p._SetProtocolEndTime(#12/16/2026 08:02#)
         Assert.Equal(_ResultValue.LedError, p.Result)
         Assert.Equal({"0", "1", "3"}, p.TestcaseResults.Rows.Cast(Of DataRow).Select(Function(r) r("Result").ToString()))

@@ -152,7 +152,7 @@ Imports IxraLio.MLibExceptions
             TestProtocolId = String.Empty
 
             OrderNr = 0
-            SerialNr = 0
+            SerialNr = String.Empty
             TestCabinetNr = 0
             MacId = String.Empty
             CustomSerialNr = String.Empty

@@ -68,6 +68,7 @@ Public Class AdapterTests
         eq._InsertAdapterCorrelation(50, 60)
         eq._InsertAdapterCorrelation(50, 61)
         eq._InsertAdapterCorrelation(52, 60)
+        eq._InsertAdapterCorrelation(52, 61) ' 7038 reaches top part 52 through two mappings
         eq._InsertAdapterArticleCorrelation(7037, 50)
         eq._InsertAdapterArticleCorrelation(7037, 51)
         eq._SetZuordnung("7038", 52)
@@ -78,6 +79,7 @@ Public Class AdapterTests
         Assert.Equal(1, eq.CheckAdapter("7037", 59, 60, False, False))
         Assert.Equal(5, eq.CheckAdapter("7030", 50, 60, False, False))
         Assert.Equal(0, eq.CheckAdapter("7038", 52, 60, False, False))
+        Assert.Equal(0, eq.CheckAdapter("7038", 52, 61, True, False))
         Assert.Equal(6, eq.CheckAdapter("7038", 52, 60, True, True))
         Assert.Equal({0, 0, 4, 5}, {eq.CheckAdapter("7037", 51UI), eq.CheckAdapter("7038", 52UI), eq.CheckAdapter("7037", 52UI), eq.CheckAdapter("7030", 50UI)})
     End Sub

@@ -634,7 +634,9 @@ Public Class ValdalioAdapterData
                     ht("ArtNr") = pArtNr
                     ht("MappingId") = ArtAdapterZuord
                     ht("AdapterId") = pOberteilId
-                    mDbManager._DbInsert("ArtAdapterZuord", ht)
+                    If mDbManager._DbInsert("ArtAdapterZuord", ht) <> 1 Then
+                        lastErr = mDbManager.GetErrMsg()
+                    End If
                 End If
 
             Next

@@ -216,7 +216,7 @@ Namespace Global.IxraLio.UserManagement
 
             Dim email As String = String.Empty
 
-            Dim groupId As String = mDb._DbSelectSingleValue("GroupId", "department", "Token='" & EscapeSql(pDepToken) & "'").ToString
+            Dim groupId As String = mDb._DbSelectSingleValue("GroupId", "department", "Token='" & EscapeSql(pDepToken) & "'")
             Dim arr As ArrayList = mDb._DbSelect(True, "EMail", "User", "GroupId = '" & EscapeSql(groupId) & "'", Nothing)
             If arr.Count > 0 Then
                 For i = 0 To arr.Count - 1

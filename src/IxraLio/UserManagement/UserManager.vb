@@ -135,7 +135,8 @@ Namespace Global.IxraLio.UserManagement
             userhash = New Hashtable
 
             userhash.Add("UserName", pUserName)
-            userhash.Add("UserPassword", "Password('1234')")
+            ' The default password is the application setting DefaultPassword, 1234 where it is not set.
+            userhash.Add("UserPassword", "Password('" & EscapeSql(If(Configuration.ConfigurationManager.AppSettings("DefaultPassword"), "1234")) & "')")
             userhash.Add("GroupId", groupId)
             userhash.Add("Email", pEmail)
             isInst = mDb._DbInsert("user", userhash) = 1

@@ -1,7 +1,3 @@
-Imports IxraLio.BaseCollectionTyped
-Imports IxraLio.CollectionsBase
-Imports IxraLio.MLibExceptions
-
 <Serializable()>
     Public Class TestProtocol
 
@@ -122,14 +118,12 @@ Imports IxraLio.MLibExceptions
 
             TeststepResults.Rows.Add(newRowStep)
 
-            Dim AuxResultStr As String
             Dim AuxResultEnum As _Enums._ResultValue
 
             ' Only the first non-Ok step result is kept. The case and the run take it only while
             ' they are still Ok, so later failures never overwrite an earlier verdict.
             If pResult <> _Enums._ResultValue.Ok Then
                 With Me.TestcaseResults.Rows.Find(NewTestcaseId)
-                    AuxResultStr = .Item("Result").ToString
                     ' The stored result is a number string, so it has to be parsed as an Integer
                     ' before comparing.
                     AuxResultEnum = System.Enum.Format(GetType(_Enums._ResultValue), Integer.Parse(.Item("Result").ToString), "d")

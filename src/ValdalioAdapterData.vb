@@ -27,12 +27,12 @@ Public Class ValdalioAdapterData
         'check if pArticleNr has value
         errCode = CheckArticleExists(CInt(pArticleNr))
         If errCode <> 0 Then
-            Return -10013
+            Return AdapterDataError.ARTICLE_NOT_FOUND
         End If
         'check if TopPart exists
         errCode = CheckTopPartExists(pTopPartCode)
         If errCode <> 0 Then
-            Return -10009
+            Return AdapterDataError.ADAPTER_TOP_PART_NOT_FOUND
         End If
 
         ht.Add("ArtNr", pArticleNr)
@@ -52,12 +52,12 @@ Public Class ValdalioAdapterData
         'Check TopPartExists
         errCode = CheckTopPartExists(pTopPartCode)
         If errCode <> 0 Then
-            Return -10009
+            Return AdapterDataError.ADAPTER_TOP_PART_NOT_FOUND
         End If
         'check BottomPart Exists
         errCode = CheckBottomPartExists(CUInt(pBottomPartCode))
         If errCode <> 0 Then
-            Return -10010
+            Return AdapterDataError.ADAPTER_BOTTOM_PART_NOT_FOUND
         End If
 
         ht.Add("AdapterId", pTopPartCode)
@@ -85,7 +85,7 @@ Public Class ValdalioAdapterData
         errCode = CheckBottomPartExists(pBottomPart.AdapterId)
         If errCode = 0 Then
             'PArt already Exists
-            Return -10001
+            Return AdapterDataError.ADAPTER_BOTTOM_PART_ALREADY_EXISTS
         End If
 
         ht.Add("AdapterId", pBottomPart.AdapterId)
@@ -115,7 +115,7 @@ Public Class ValdalioAdapterData
         errCode = CheckTopPartExists(pTopPart.AdapterId)
         If errCode = 0 Then
             'Part Already exists
-            Return -10000
+            Return AdapterDataError.ADAPTER_TOP_PART_ALREADY_EXISTS
         End If
 
         ht.Add("AdapterId", pTopPart.AdapterId)
@@ -339,26 +339,26 @@ Public Class ValdalioAdapterData
 #Region "Checker methods"
     Private Function CheckTopPartData(ByVal pTopPart As AdapterTopPart) As Integer
         If pTopPart.AdapterId < 1 Or pTopPart.AdapterId > 255 Then
-            Return -10004
+            Return AdapterDataError.WRONG_ADAPTER_CODE
         End If
         If String.IsNullOrEmpty(pTopPart.Description) Then
-            Return -10007
+            Return AdapterDataError.ADAPTER_DESCRIPTION_IS_EMPTY
         End If
         If pTopPart.Count < 1 Then
-            Return -10006
+            Return AdapterDataError.WRONG_ADAPTER_COUNT
         End If
         Return 0
     End Function
 
     Private Function CheckBottomPartData(ByVal pBottomPart As AdapterBottomPart) As Integer
         If pBottomPart.AdapterId < 1 Or pBottomPart.AdapterId > 255 Then
-            Return -10004
+            Return AdapterDataError.WRONG_ADAPTER_CODE
         End If
         If String.IsNullOrEmpty(pBottomPart.Description) Then
-            Return -10007
+            Return AdapterDataError.ADAPTER_DESCRIPTION_IS_EMPTY
         End If
         If pBottomPart.Count < 1 Then
-            Return -10006
+            Return AdapterDataError.WRONG_ADAPTER_COUNT
         End If
 
         Select Case pBottomPart.ArticleType
@@ -366,7 +366,7 @@ Public Class ValdalioAdapterData
                 'Everything OK
             Case Else
                 ' Any other
-                Return -10008
+                Return AdapterDataError.WRONG_BOTTOM_PART_TYPE
         End Select
         Return 0
     End Function
@@ -376,7 +376,7 @@ Public Class ValdalioAdapterData
 
         aL = mDbManager._DbSelect(True, "ArtNr", "article", "ArtNr=" & pArticleNr.ToString, String.Empty)
         If aL.Count < 1 Then
-            Return -10013
+            Return AdapterDataError.ARTICLE_NOT_FOUND
         End If
         Return 0
     End Function
@@ -386,7 +386,7 @@ Public Class ValdalioAdapterData
 
         aL = mDbManager._DbSelect(True, "AdapterId", "adapteroberteil", "AdapterId=" & pTopPartCode.ToString, String.Empty)
         If aL.Count < 1 Then
-            Return -10009
+            Return AdapterDataError.ADAPTER_TOP_PART_NOT_FOUND
         End If
         Return 0
     End Function
@@ -396,7 +396,7 @@ Public Class ValdalioAdapterData
 
         aL = mDbManager._DbSelect(True, "AdapterId", "adapterunterteil", "AdapterId=" & pBottomPartCode.ToString, String.Empty)
         If aL.Count < 1 Then
-            Return -10010
+            Return AdapterDataError.ADAPTER_BOTTOM_PART_NOT_FOUND
         End If
         Return 0
     End Function
@@ -424,16 +424,16 @@ Public Class ValdalioAdapterData
         lstTopPart = _GetTopPartsPassedToArticle(pArticleNr)
         If lstTopPart.Count < 1 Then
             'No toppart available means no adapter connected.
-            Return 5
+            Return AdapterDataCheckerError.TOP_PART_NOT_FOUND
         Else
 
             For i = 0 To lstTopPart.Count - 1
                 If lstTopPart(i).AdapterId = pPartCode Then
-                    Return 0
+                    Return AdapterDataCheckerError.OK
                 End If
             Next
         End If
-        Return 4
+        Return AdapterDataCheckerError.WRONG_ADAPTER
 
     End Function
 
@@ -458,7 +458,7 @@ Public Class ValdalioAdapterData
         lstTopPart = _GetTopPartsPassedToArticle(pArticleNr)
         If lstTopPart.Count < 1 Then
             'No toppart available means no adapter connected.
-            Return 5
+            Return AdapterDataCheckerError.TOP_PART_NOT_FOUND
         Else
             'fill the dictionary
             For i = 0 To lstTopPart.Count - 1
@@ -470,7 +470,7 @@ Public Class ValdalioAdapterData
                 ' topPart found
                 topPartMatch = True
                 If dctBottomParts(keyT).Count < 1 Then
-                    retCode = 6
+                    retCode = AdapterDataCheckerError.BOTTOM_PART_NOT_FOUND
                     Return retCode
                 Else
                     'Check the bottom part
@@ -484,13 +484,13 @@ Public Class ValdalioAdapterData
         Next
 
         If topPartMatch And bottomPartMatch Then
-            Return 0
+            Return AdapterDataCheckerError.OK
         ElseIf topPartMatch And Not bottomPartMatch Then
             'top Part could be found, bottom part doesn't match
-            Return 2
+            Return AdapterDataCheckerError.WRONG_BOTTOM_PART
         ElseIf Not topPartMatch Then
             'top part couldn't be found
-            Return 1
+            Return AdapterDataCheckerError.WRONG_TOP_PART
         End If
 
         Return retCode

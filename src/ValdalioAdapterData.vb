@@ -138,13 +138,11 @@ Public Class ValdalioAdapterData
     Public Function _GetTopPartsPassedToArticle(ByVal pArticleNr As String) As System.Collections.Generic.List(Of AdapterTopPart) Implements IAdapterDataReader._GetTopPartsPassedToArticle
         Dim whereString As String = "ArtNr = '" & EscapeSql(pArticleNr) & "'"
         Dim lst As List(Of AdapterTopPart) = New List(Of AdapterTopPart)
-        Dim AdapterCode As AdapterTopPart
+        Dim topPart As AdapterTopPart
         If String.IsNullOrEmpty(pArticleNr) Then
-            whereString = String.Empty
             Return lst
         End If
-        Dim aL As ArrayList = New ArrayList
-        aL = mDbManager._DbSelect(True, "AdapterId", "artadapterzuord", whereString, String.Empty)
+        Dim aL As ArrayList = mDbManager._DbSelect(True, "AdapterId", "artadapterzuord", whereString, String.Empty)
         For i = 0 To aL.Count - 1
             aL(i) = aL(i).ToString().Split("_"c)(0)
         Next
@@ -157,16 +155,16 @@ Public Class ValdalioAdapterData
             cols(2) = "AdapterNr"
             cols(3) = "Anzahl"
             For i = 0 To aL.Count - 1
-                dt(i) = mDbManager._DbSelect(True, cols.ToArray, "adapteroberteil", cols(0) & "=" & aL(i).ToString, String.Empty)
+                dt(i) = mDbManager._DbSelect(True, cols, "adapteroberteil", cols(0) & "=" & aL(i).ToString, String.Empty)
             Next
 
             For i = 0 To dt.Length - 1
                 For ii = 0 To dt(i).Rows.Count - 1
-                    AdapterCode = New AdapterTopPart
-                    AdapterCode.AdapterId = CUInt(dt(i).Rows(ii)(cols(0)))
-                    AdapterCode.Description = CStr(dt(i).Rows(ii)(cols(1)))
-                    AdapterCode.Count = CUInt(dt(i).Rows(ii)(cols(3)))
-                    lst.Add(AdapterCode)
+                    topPart = New AdapterTopPart
+                    topPart.AdapterId = CUInt(dt(i).Rows(ii)(cols(0)))
+                    topPart.Description = CStr(dt(i).Rows(ii)(cols(1)))
+                    topPart.Count = CUInt(dt(i).Rows(ii)(cols(3)))
+                    lst.Add(topPart)
                 Next
             Next
         End If
@@ -179,8 +177,7 @@ Public Class ValdalioAdapterData
         Dim lst As List(Of AdapterBottomPart) = New List(Of AdapterBottomPart)
         Dim BottomPart As AdapterBottomPart
 
-        Dim aL As ArrayList = New ArrayList
-        aL = mDbManager._DbSelect(True, "UnterteilId", "adapterunterteilzuord", whereString, String.Empty)
+        Dim aL As ArrayList = mDbManager._DbSelect(True, "UnterteilId", "adapterunterteilzuord", whereString, String.Empty)
 
         If aL.Count > 0 Then
             Dim cols(4) As String
@@ -192,7 +189,7 @@ Public Class ValdalioAdapterData
             Dim dt(aL.Count - 1) As DataTable
             For i = 0 To aL.Count - 1
 
-                dt(i) = mDbManager._DbSelect(True, cols.ToArray, "adapterunterteil", cols(0) & "=" & aL(i).ToString & " and " & cols(4) & "=" & CInt(pPartType).ToString(), String.Empty)
+                dt(i) = mDbManager._DbSelect(True, cols, "adapterunterteil", cols(0) & "=" & aL(i).ToString & " and " & cols(4) & "=" & CInt(pPartType).ToString(), String.Empty)
             Next
 
             For i = 0 To dt.Length - 1
@@ -219,7 +216,7 @@ Public Class ValdalioAdapterData
         cols(2) = "AdapterNr"
         cols(3) = "Anzahl"
 
-        dTable = mDbManager._DbSelect(True, cols.ToArray(), "adapteroberteil", whereString, String.Empty)
+        dTable = mDbManager._DbSelect(True, cols, "adapteroberteil", whereString, String.Empty)
         Dim topPart As AdapterTopPart = New AdapterTopPart
 
         If (dTable IsNot Nothing) Then
@@ -242,7 +239,7 @@ Public Class ValdalioAdapterData
         cols(2) = "AdapterNr"
         cols(3) = "Anzahl"
 
-        dTable = mDbManager._DbSelect(True, cols.ToArray(), "adapteroberteil", String.Empty, String.Empty)
+        dTable = mDbManager._DbSelect(True, cols, "adapteroberteil", String.Empty, String.Empty)
         Dim topPart As AdapterTopPart
 
         'fill the list
@@ -266,7 +263,7 @@ Public Class ValdalioAdapterData
         cols(3) = "Anzahl"
         cols(4) = "Typ"
 
-        dTable = mDbManager._DbSelect(True, cols.ToArray(), "adapterunterteil", String.Empty, String.Empty)
+        dTable = mDbManager._DbSelect(True, cols, "adapterunterteil", String.Empty, String.Empty)
         Dim bPart As AdapterBottomPart
 
         'fill the list
@@ -283,9 +280,7 @@ Public Class ValdalioAdapterData
 
     Public Function _GetArticlePassedToTopParts(ByVal pTopPartCode As UInteger) As Integer() Implements IAdapterDataReader._GetArticlePassedToTopParts
         Dim whereString As String = "AdapterId=" & CStr(pTopPartCode)
-        Dim lst As List(Of AdapterBottomPart) = New List(Of AdapterBottomPart)
-        Dim aL As ArrayList = New ArrayList
-        aL = mDbManager._DbSelect(True, "ArtNr", "artadapterzuord", whereString, String.Empty)
+        Dim aL As ArrayList = mDbManager._DbSelect(True, "ArtNr", "artadapterzuord", whereString, String.Empty)
         Dim aInt(aL.Count - 1) As Integer
         For i = 0 To aInt.Length - 1
             aInt(i) = CInt(aL(i))
@@ -303,8 +298,7 @@ Public Class ValdalioAdapterData
         colsToSelect(0) = "AdapterId"
         colsToSelect(1) = "UnterteilId"
 
-        Dim dt As DataTable = New DataTable
-        dt = mDbManager._DbSelect(True, colsToSelect.ToArray, "adapterunterteilzuord", String.Empty, String.Empty)
+        Dim dt As DataTable = mDbManager._DbSelect(True, colsToSelect, "adapterunterteilzuord", String.Empty, String.Empty)
         Dim correlation As Top_BottomPartCorrelation = New Top_BottomPartCorrelation
         For i = 0 To dt.Rows.Count - 1
             correlation.BottomPartCode = CUInt(dt.Rows(i)("UnterteilId"))
@@ -323,8 +317,7 @@ Public Class ValdalioAdapterData
         colsToSelect(0) = "ArtNr"
         colsToSelect(1) = "AdapterId"
 
-        Dim dt As DataTable = New DataTable
-        dt = mDbManager._DbSelect(True, colsToSelect.ToArray, "artadapterzuord", String.Empty, String.Empty)
+        Dim dt As DataTable = mDbManager._DbSelect(True, colsToSelect, "artadapterzuord", String.Empty, String.Empty)
         Dim correlation As Article_TopPartCorrelation = New Article_TopPartCorrelation
         For i = 0 To dt.Rows.Count - 1
             correlation.ArticleNr = CInt(dt.Rows(i)("ArtNr"))
@@ -372,9 +365,7 @@ Public Class ValdalioAdapterData
     End Function
 
     Private Function CheckArticleExists(ByVal pArticleNr As Integer) As Integer
-        Dim aL As ArrayList = New ArrayList
-
-        aL = mDbManager._DbSelect(True, "ArtNr", "article", "ArtNr=" & pArticleNr.ToString, String.Empty)
+        Dim aL As ArrayList = mDbManager._DbSelect(True, "ArtNr", "article", "ArtNr=" & pArticleNr.ToString, String.Empty)
         If aL.Count < 1 Then
             Return AdapterDataError.ARTICLE_NOT_FOUND
         End If
@@ -382,9 +373,7 @@ Public Class ValdalioAdapterData
     End Function
 
     Private Function CheckTopPartExists(ByVal pTopPartCode As UInteger) As Integer
-        Dim aL As ArrayList = New ArrayList
-
-        aL = mDbManager._DbSelect(True, "AdapterId", "adapteroberteil", "AdapterId=" & pTopPartCode.ToString, String.Empty)
+        Dim aL As ArrayList = mDbManager._DbSelect(True, "AdapterId", "adapteroberteil", "AdapterId=" & pTopPartCode.ToString, String.Empty)
         If aL.Count < 1 Then
             Return AdapterDataError.ADAPTER_TOP_PART_NOT_FOUND
         End If
@@ -392,9 +381,7 @@ Public Class ValdalioAdapterData
     End Function
 
     Private Function CheckBottomPartExists(ByVal pBottomPartCode As UInteger) As Integer
-        Dim aL As ArrayList = New ArrayList
-
-        aL = mDbManager._DbSelect(True, "AdapterId", "adapterunterteil", "AdapterId=" & pBottomPartCode.ToString, String.Empty)
+        Dim aL As ArrayList = mDbManager._DbSelect(True, "AdapterId", "adapterunterteil", "AdapterId=" & pBottomPartCode.ToString, String.Empty)
         If aL.Count < 1 Then
             Return AdapterDataError.ADAPTER_BOTTOM_PART_NOT_FOUND
         End If
@@ -409,19 +396,15 @@ Public Class ValdalioAdapterData
     End Function
 
     Public Function _GetTestDevices(ByVal pFactory As String) As DataTable
-        Dim dt As DataTable = Nothing
         Dim colNames() As String = New String() {"TestCabinetNr", "Name"}
 
         Dim strWhere = "Factory='" & EscapeSql(pFactory) & "'"
         Dim dataTab As DataTable = mDbManager._DbSelect(True, colNames, "testcabinet", strWhere, "Name")
-        dt = dataTab
-        Return dt
+        Return dataTab
     End Function
 
     Public Function CheckAdapter(ByVal pArticleNr As String, ByVal pPartCode As UInteger) As Integer Implements IAdapterDataChecker.CheckAdapter
-        Dim lastTopPartMatches As Boolean = False
-        Dim lstTopPart As List(Of AdapterTopPart) = New List(Of AdapterTopPart)
-        lstTopPart = _GetTopPartsPassedToArticle(pArticleNr)
+        Dim lstTopPart As List(Of AdapterTopPart) = _GetTopPartsPassedToArticle(pArticleNr)
         If lstTopPart.Count < 1 Then
             'No toppart available means no adapter connected.
             Return AdapterDataCheckerError.TOP_PART_NOT_FOUND
@@ -442,7 +425,7 @@ Public Class ValdalioAdapterData
         Dim bottomPartMatch As Boolean = False
         Dim topPartMatch As Boolean = False
         Dim retCode As Integer
-        Dim lstTopPart As List(Of AdapterTopPart) = New List(Of AdapterTopPart)
+        Dim lstTopPart As List(Of AdapterTopPart)
         Dim dctBottomParts As Dictionary(Of UInteger, List(Of AdapterBottomPart)) = New Dictionary(Of UInteger, List(Of AdapterBottomPart))
 
         'determine the needed ArticleType
@@ -466,7 +449,7 @@ Public Class ValdalioAdapterData
             Next
         End If
         For Each keyT As UInteger In dctBottomParts.Keys
-            If CUInt(keyT) = pTopPartCode Then
+            If keyT = pTopPartCode Then
                 ' topPart found
                 topPartMatch = True
                 If dctBottomParts(keyT).Count < 1 Then
@@ -535,8 +518,7 @@ Public Class ValdalioAdapterData
 
     Public Function _GetModulTyp() As String()
         Dim strModulTyp() As String = New String() {"", "HFT-EINSTUFIG", "FT", "HFT-ZWEISTUFIG"}
-        Dim reVal() As String = strModulTyp
-        Return (reVal)
+        Return strModulTyp
     End Function
 
     Public Function _SetAdapterOberteil(ByVal pAdapterNr As String, ByVal pBezeichnung As String, Optional ByVal pAnzahl As Integer = 1) As String

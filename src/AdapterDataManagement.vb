@@ -8,18 +8,18 @@ Public Structure AdapterTopPart
     Public AdapterId As UInt32
     Public Count As UInt32
 
-    Private mDesciption As String
+    Private mDescription As String
     Public Property Description As String
         Get
-            If String.IsNullOrEmpty(mDesciption) Then
+            If String.IsNullOrEmpty(mDescription) Then
                 Return String.Empty
             End If
-            Return mDesciption
+            Return mDescription
         End Get
         Set(value As String)
             ' String.Copy rejects Nothing, so assign a non-null value. The getter turns an
             ' unset field into String.Empty.
-            mDesciption = String.Copy(value)
+            mDescription = String.Copy(value)
         End Set
     End Property
 
@@ -42,17 +42,17 @@ Public Structure AdapterBottomPart
     Public AdapterId As UInt32
     Public Count As UInt32
 
-    Private mDesciption As String
+    Private mDescription As String
     Public Property Description As String
         Get
-            If String.IsNullOrEmpty(mDesciption) Then
+            If String.IsNullOrEmpty(mDescription) Then
                 Return String.Empty
             End If
-            Return mDesciption
+            Return mDescription
         End Get
         Set(value As String)
             ' String.Copy rejects Nothing here as well.
-            mDesciption = String.Copy(value)
+            mDescription = String.Copy(value)
         End Set
     End Property
 

@@ -6,7 +6,7 @@ Public Interface IAdapterDataWriter
 
     Function _InsertAdapterCorrelation(pTopPartCode As UInt32, pBottomPartCode As Integer) As Integer
 
-    Function _InsertAdapterArticleCorrelation(pArticleNr As UInt32, pTopPartCode As Uint32) As Integer
+    Function _InsertAdapterArticleCorrelation(pArticleNr As UInt32, pTopPartCode As UInt32) As Integer
 End Interface
 
 Public Interface IAdapterDataReader

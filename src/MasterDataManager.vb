@@ -1,4 +1,4 @@
-Imports Ixralio.Db
+Imports IxraLio.Db
 
 ''' <summary>
 ''' Read-only lookups on orders, articles, revisions and factory sites. Every method returns

@@ -157,8 +157,7 @@ Public Class ProcessDataManager
         whereClause &= "DATE(CreateDate)='" & pDate.Year.ToString() & "." & pDate.Month.ToString() & "." & pDate.Day.ToString() & "'"
 
         TabellenFeldnamen = New String() {"*"}
-        Dim dtSt = Me.mDb._DbSelect(True, TabellenFeldnamen, TAB_SERVICETICKET, whereClause, Nothing)
-        functionReturnValue = dtSt
+        functionReturnValue = Me.mDb._DbSelect(True, TabellenFeldnamen, TAB_SERVICETICKET, whereClause, Nothing)
 
         Return functionReturnValue
     End Function
@@ -196,8 +195,7 @@ Public Class ProcessDataManager
 
 
         TabellenFeldnamen = New String() {"*"}
-        Dim dtSt = Me.mDb._DbSelect(True, TabellenFeldnamen, TAB_SERVICETICKET, whereClause, Nothing)
-        functionReturnValue = dtSt
+        functionReturnValue = Me.mDb._DbSelect(True, TabellenFeldnamen, TAB_SERVICETICKET, whereClause, Nothing)
 
         Return functionReturnValue
     End Function
@@ -298,14 +296,14 @@ Public Class ProcessDataManager
         _GetSerialNrCount = 0
 
         ' Anzahl der Seriennummern aus der Product Datenbank 
-        Dim AuftragNr As Object = Me.mDb._DbSelectSingleValue("Count(SerialNr)", "Product", "OrderNr = " & pSapOrderNr)
+        Dim Anzahl As Object = Me.mDb._DbSelectSingleValue("Count(SerialNr)", "Product", "OrderNr = " & pSapOrderNr)
 
         ' Wandelt den Rückgabewert der Datenbank in einen Int Wert um
-        If AuftragNr IsNot Nothing Then
-            Dim AuftragNrIntWert As Integer = 0
+        If Anzahl IsNot Nothing Then
+            Dim AnzahlIntWert As Integer = 0
             ' A Nothing result, or text that is not an integer, gives 0.
-            If Integer.TryParse(AuftragNr.ToString, AuftragNrIntWert) Then
-                _GetSerialNrCount = AuftragNrIntWert
+            If Integer.TryParse(Anzahl.ToString, AnzahlIntWert) Then
+                _GetSerialNrCount = AnzahlIntWert
             End If
         End If
 
@@ -438,7 +436,7 @@ Public Class ProcessDataManager
             Return True
         Else
             'Fehler-Übergabe
-            Me._SetError(CType(Me.mDb, BaseObject)._GetError())
+            Me._SetError(Me.mDb._GetError())
         End If
     End Function
 
@@ -499,7 +497,7 @@ Public Class ProcessDataManager
             Return True
         Else
             'Fehler-Übergabe
-            Me._SetError(CType(Me.mDb, BaseObject)._GetError())
+            Me._SetError(Me.mDb._GetError())
         End If
     End Function
 
@@ -534,7 +532,7 @@ Public Class ProcessDataManager
             Return True
         Else
             'Fehler-Übergabe
-            Me._SetError(CType(Me.mDb, BaseObject)._GetError())
+            Me._SetError(Me.mDb._GetError())
         End If
     End Function
 
@@ -557,7 +555,6 @@ Public Class ProcessDataManager
         ' the place by one.
         Dim retVal As Integer = 0
         Dim pow As Short = 0
-        Dim pBase As Integer = 0
  
         For i As Integer = pHexString.Length - 1 To 0 Step -1
             If pHexString.Chars(i) >= "0" And pHexString.Chars(i) <= "9" Then
@@ -567,23 +564,16 @@ Public Class ProcessDataManager
                 Select Case pHexString.Chars(i).ToString().ToUpper()
                     Case "A"
                         retVal += 10 * Math.Pow(16, pow)
-
-                        Exit Select
                     Case "B"
                         retVal += 11 * Math.Pow(16, pow)
-                        Exit Select
                     Case "C"
                         retVal += 12 * Math.Pow(16, pow)
-                        Exit Select
                     Case "D"
                         retVal += 13 * Math.Pow(16, pow)
-                        Exit Select
                     Case "E"
                         retVal += 14 * Math.Pow(16, pow)
-                        Exit Select
                     Case "F"
                         retVal += 15 * Math.Pow(16, pow)
-                        Exit Select
                 End Select
             End If
             pow += 1
@@ -595,7 +585,7 @@ Public Class ProcessDataManager
     ''' Tries to get a mac id from the id pool
     ''' </summary>
     ''' <returns>MacID represented as string array</returns>
-    Private Shared Function [_GetMacIdFromPool](pDb As DbDataManager, pLocation As _Enums._Location) As String()
+    Private Shared Function _GetMacIdFromPool(pDb As DbDataManager, pLocation As _Enums._Location) As String()
 
         _GetMacIdFromPool = Nothing
 
@@ -618,7 +608,7 @@ Public Class ProcessDataManager
     ''' Creates a new MacId
     ''' </summary>
     ''' <returns>MacID represented as array if success, null otherwise</returns>
-    Private Shared Function [_CreateMacId](pDb As DbDataManager, Optional pLocation As _Enums._Location = _Enums._Location.OPP) As String()
+    Private Shared Function _CreateMacId(pDb As DbDataManager, Optional pLocation As _Enums._Location = _Enums._Location.OPP) As String()
 
         ' Returns Nothing when the pool has no id and the range row for pLocation is missing, used
         ' up, or its LastIssue update fails. Otherwise the octets from index 0 come from
@@ -674,7 +664,7 @@ Public Class ProcessDataManager
 
                     ' Convert the lastIssueInt from int to hex
 
-                    lastIssue = [String].Format("{0:x6}", lastIssueInt)
+                    lastIssue = String.Format("{0:x6}", lastIssueInt)
 
                     ' "{0:x6}" gives the three counter octets, e.g. 0x100 gives "000100". A
                     ' leading "0" keeps every Substring(i * 2, 2) a whole octet.
@@ -915,7 +905,7 @@ Public Class ProcessDataManager
         Parameters.Add("MaterialType", modultyp)
         Parameters.Add("Factory", pFactory)
 
-        Dim CreateTicket As Integer = Me.mDb._DbInsertWithGetLastId("serviceticket", Parameters)
+        Me.mDb._DbInsertWithGetLastId("serviceticket", Parameters)
 
         Return Me.mDb.LastInsertID
     End Function
@@ -947,7 +937,7 @@ Public Class ProcessDataManager
         ' An empty return means success. Otherwise the database layer's developer error text is
         ' returned.
         If erfolg < 1 Then
-            Dim fehler As ErrInfo = CType(Me.mDb, BaseObject)._GetError()
+            Dim fehler As ErrInfo = Me.mDb._GetError()
             sendeBearbeitungsTicket = fehler.DevErrText
         End If
     End Function
@@ -967,7 +957,7 @@ Public Class ProcessDataManager
         Dim erfolg As Integer = Me.mDb._DbUpdate("serviceticket", neueDaten, "TicketID ='" & EscapeSqlText(ticketId) & "'")
 
         If erfolg < 1 Then
-            Dim fehler As ErrInfo = CType(Me.mDb, BaseObject)._GetError()
+            Dim fehler As ErrInfo = Me.mDb._GetError()
             sendeAbschliessenTicket = fehler.DevErrText
         End If
     End Function
@@ -1029,7 +1019,7 @@ Public Class ProcessDataManager
         Parameters.Add("Status", "In Bearbeitung")
         Parameters.Add("ServiceArt", "1")
 
-        wartungEintragen = Me.mDb._DbInsertWithGetLastId("serviceticket", Parameters)
+        Me.mDb._DbInsertWithGetLastId("serviceticket", Parameters)
         wartungEintragen = Me.mDb.LastInsertID
     End Function
 
@@ -1052,7 +1042,7 @@ Public Class ProcessDataManager
 
         Dim erfolg As Integer = Me.mDb._DbUpdate("serviceticket", Parameters, "TicketID ='" & EscapeSqlText(vTicketId) & "'")
         If erfolg < 1 Then
-            Dim fehler As ErrInfo = CType(Me.mDb, BaseObject)._GetError()
+            Dim fehler As ErrInfo = Me.mDb._GetError()
             wartungAbschliessen = fehler.DevErrText
         End If
     End Function

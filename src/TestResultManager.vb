@@ -49,7 +49,6 @@ Public Class TestResultManager : Inherits Base.BaseObject
                 Directory.CreateDirectory(mSaveDir)
             End If
         Catch ex As Exception
-            mSaveDir = String.Empty
             mSaveDir = "C:\TestResults\"
         End Try
     End Sub
@@ -88,10 +87,10 @@ Public Class TestResultManager : Inherits Base.BaseObject
     ''' </summary>
     Private Function _GetSapOrderNr(pTestOrderId As String) As Integer
         Dim _Result As Integer = 0
-        Dim _tmp As Object = mDb._DbSelectSingleValue("SapOrderNr", TAB_TESTORDER, "TestOrderId='" & _EscapeSqlValue(pTestOrderId) & "'")
-        If Not _tmp Is Nothing Then
-            If Not String.IsNullOrEmpty(_tmp.ToString) Then
-                _Result = Integer.Parse(_tmp.ToString)
+        Dim _SapOrderNr As Object = mDb._DbSelectSingleValue("SapOrderNr", TAB_TESTORDER, "TestOrderId='" & _EscapeSqlValue(pTestOrderId) & "'")
+        If Not _SapOrderNr Is Nothing Then
+            If Not String.IsNullOrEmpty(_SapOrderNr.ToString) Then
+                _Result = Integer.Parse(_SapOrderNr.ToString)
             End If
         End If
         Return _Result
@@ -107,7 +106,7 @@ Public Class TestResultManager : Inherits Base.BaseObject
         ' An empty value makes this method do nothing, silently.
         If Not String.IsNullOrEmpty(mSaveDir) Then
             Dim _SaveDir As String = mSaveDir
-            Dim tmp As String = pTestResult.OrderNr.ToString
+            Dim _OrderNr As String = pTestResult.OrderNr.ToString
             Dim _SerialNr As String = ""
             ' An empty serial becomes "xxx_". Together with the next separator this gives a double
             ' underscore, e.g. 4711_xxx__0_0.OBJ.
@@ -124,10 +123,10 @@ Public Class TestResultManager : Inherits Base.BaseObject
                 _MatType = "0"
             End If
             Dim cnt As Integer = 0
-            While (File.Exists(_SaveDir & tmp & "_" & _SerialNr & "_" & _MatType & "_" & cnt.ToString & ".OBJ"))
+            While (File.Exists(_SaveDir & _OrderNr & "_" & _SerialNr & "_" & _MatType & "_" & cnt.ToString & ".OBJ"))
                 cnt += 1
             End While
-            mObjectSerializer.Save(pTestResult, _SaveDir & tmp & "_" & _SerialNr & "_" & _MatType & "_" & cnt.ToString & ".OBJ")
+            mObjectSerializer.Save(pTestResult, _SaveDir & _OrderNr & "_" & _SerialNr & "_" & _MatType & "_" & cnt.ToString & ".OBJ")
         End If
     End Sub
     ''' <summary>
@@ -141,7 +140,7 @@ Public Class TestResultManager : Inherits Base.BaseObject
                 Threading.Thread.Sleep(100)
             End If
             Dim _SaveDir As String = mSaveDir & "Files\"
-            Dim tmp As String = pTestResult.OrderNr.ToString
+            Dim _OrderNr As String = pTestResult.OrderNr.ToString
             Dim _SerialNr As String = ""
             If pTestResult.SerialNr = "" Then
                 _SerialNr = "xxx" & "_"
@@ -155,10 +154,10 @@ Public Class TestResultManager : Inherits Base.BaseObject
                 _MatType = "0"
             End If
             Dim cnt As Integer = 0
-            While (File.Exists(_SaveDir & tmp & "_" & _SerialNr & "_" & _MatType & "_" & cnt.ToString & ".OBJ"))
+            While (File.Exists(_SaveDir & _OrderNr & "_" & _SerialNr & "_" & _MatType & "_" & cnt.ToString & ".OBJ"))
                 cnt += 1
             End While
-            mObjectSerializer.Save(pTestResult, _SaveDir & tmp & "_" & _SerialNr & "_" & _MatType & "_" & cnt.ToString & ".OBJ")
+            mObjectSerializer.Save(pTestResult, _SaveDir & _OrderNr & "_" & _SerialNr & "_" & _MatType & "_" & cnt.ToString & ".OBJ")
         End If
     End Sub
 
@@ -390,7 +389,6 @@ Public Class TestResultManager : Inherits Base.BaseObject
 
                 Dim _Result As New TestProtocol
                 _Result.CustomSerialNr = _Dt.Rows(0)("CustomSerialNr").ToString
-                Dim _MacId As String = _Dt.Rows(0)("MacId").ToString
                 _Result.MacId = _Dt.Rows(0)("MacId").ToString
                 _Result.OrderNr = Integer.Parse(_Dt.Rows(0)("OrderNr").ToString)
                 _Result.Result = CType(Integer.Parse(_Dt.Rows(0)("Result").ToString), _Enums._ResultValue)
@@ -446,8 +444,6 @@ Public Class TestResultManager : Inherits Base.BaseObject
     Public Function _GetTestResult(pFactory As String, pTestCabinetNr As String, pOrderNr As String, pDateFrom As DateTime, pDateUntil As DateTime) As DataTable
         Dim _ReturnValue As DataTable = Nothing
 
-        Dim _SelectedFields As String = String.Empty
-        Dim _Query As String = String.Empty
         Dim _Where As String = String.Empty
         Dim _OrderBy As String = "StopTime"
         ' SapOrder and TestProtocol are joined through this condition, so a protocol appears only
@@ -503,8 +499,6 @@ Public Class TestResultManager : Inherits Base.BaseObject
     Public Function _GetTestResult(pTestCabinetNr As String, pMonth As Integer, pYear As Integer) As DataTable
         Dim _ReturnValue As DataTable = Nothing
 
-        Dim _SelectedFields As String = String.Empty
-        Dim _Query As String = String.Empty
         Dim _Where As String = String.Empty
         Dim _OrderBy As String = "StartTime, TestProtId"
         _Where = "SapOrder.OrderNr = TestProtocol.OrderNr "
@@ -575,8 +569,8 @@ Public Class TestResultManager : Inherits Base.BaseObject
         Dim _Id As Object = mDb._DbSelectSingleValue("Id", TAB_CONSTANT, _Where)
         If _Id Is Nothing Then
             _Where = "GroupName = 'TESTFALL' AND Description = '" & _EscapeSqlValue(pTestcaseDesc) & "'"
-            Dim _BezID As Object = mDb._DbSelectSingleValue("Description", TAB_CONSTANT, _Where)
-            If _BezID Is Nothing Then
+            Dim _Bez As Object = mDb._DbSelectSingleValue("Description", TAB_CONSTANT, _Where)
+            If _Bez Is Nothing Then
                 'INSERT TO DB
                 Dim _HashTable As New Hashtable
                 _HashTable.Add("GroupName", "TESTFALL")
@@ -604,8 +598,8 @@ Public Class TestResultManager : Inherits Base.BaseObject
         Dim _Id As Object = mDb._DbSelectSingleValue("Id", TAB_CONSTANT, _Where)
         If _Id Is Nothing Then
             _Where = "GroupName = 'TESTSCHRITT' AND Description = '" & _EscapeSqlValue(pTeststepDesc) & "'"
-            Dim _BezID As Object = mDb._DbSelectSingleValue("Description", TAB_CONSTANT, _Where)
-            If _BezID Is Nothing Then
+            Dim _Bez As Object = mDb._DbSelectSingleValue("Description", TAB_CONSTANT, _Where)
+            If _Bez Is Nothing Then
                 'INSERT TO DB
                 Dim _HashTable As New Hashtable
                 _HashTable.Add("GroupName", "TESTSCHRITT")
@@ -656,10 +650,10 @@ Public Class TestResultManager : Inherits Base.BaseObject
             _HashTable.Add("GroupName", "TESTSCHRITT")
             _HashTable.Add("Description", pTeststepDesc)
             _HashTable.Add("Id", IdCreator._CreateID(pTeststepDesc))
-            Dim _ID As Integer = mDb._DbInsert(TAB_CONSTANT, _HashTable)
+            Dim _InsertCount As Integer = mDb._DbInsert(TAB_CONSTANT, _HashTable)
 
 
-            If _ID = 1 Then
+            If _InsertCount = 1 Then
                 _ReturnValue = _HashTable("Id").ToString
             End If
         Else

@@ -160,12 +160,12 @@ Namespace Global.IxraLio.UserManagement
             If _IsUser(pUserName, pPassword) Then
 
                 Dim hash As New Hashtable
-                Dim isNpwInsert As Integer
+                Dim rowsUpdated As Integer
 
                 hash("UserPassword") = "Password('" & EscapeSql(pNewPassword) & "')"
-                isNpwInsert = mDb._DbUpdate("User", hash, "UserName='" & EscapeSql(pUserName) & "' AND UserPassword=Password('" & EscapeSql(pPassword) & "')")
+                rowsUpdated = mDb._DbUpdate("User", hash, "UserName='" & EscapeSql(pUserName) & "' AND UserPassword=Password('" & EscapeSql(pPassword) & "')")
 
-                If isNpwInsert = 1 Then
+                If rowsUpdated = 1 Then
                     isDone = True
                 End If
 
@@ -177,13 +177,13 @@ Namespace Global.IxraLio.UserManagement
 
         Public Function _DeleteUser(ByVal pUserName As String, ByVal pPassword As String) As Boolean
 
-            Dim isD As Boolean = False
+            Dim isDeleted As Boolean = False
 
             If mDb._DbDelete("User", "UserName='" & EscapeSql(pUserName) & "' AND UserPassword=Password('" & EscapeSql(pPassword) & "')") = 1 Then
-                isD = True
+                isDeleted = True
             End If
 
-            Return isD
+            Return isDeleted
 
         End Function
 
@@ -196,12 +196,12 @@ Namespace Global.IxraLio.UserManagement
         ''' <remarks></remarks>
         Public Function _CheckUserPwd(ByVal username As String, ByVal password As String) As String
 
-            Dim unitList As ArrayList = mDb._DbSelect(True, "UserId", "User", "UserName='" & EscapeSql(username) & "'AND UserPassword=PASSWORD('" & EscapeSql(password) & "')", Nothing)
+            Dim userIdList As ArrayList = mDb._DbSelect(True, "UserId", "User", "UserName='" & EscapeSql(username) & "'AND UserPassword=PASSWORD('" & EscapeSql(password) & "')", Nothing)
 
-            If unitList.Count = 0 Then
+            If userIdList.Count = 0 Then
                 Return "-1"
             Else
-                Return unitList.Item(0).ToString
+                Return userIdList.Item(0).ToString
             End If
 
         End Function
@@ -242,18 +242,18 @@ Namespace Global.IxraLio.UserManagement
 
         Public Function _GetUserByGroup(ByVal pUserGroupId As String) As ArrayList
 
-            Dim dtuser As ArrayList
+            Dim userList As ArrayList
 
             If pUserGroupId = Nothing Then
 
-                dtuser = mDb._DbSelect(True, "Username", "User", Nothing, "Username ASC")
+                userList = mDb._DbSelect(True, "Username", "User", Nothing, "Username ASC")
 
             Else
 
-                dtuser = mDb._DbSelect(True, "Username", "User", "GroupId='" & EscapeSql(pUserGroupId) & "'", "Username ASC")
+                userList = mDb._DbSelect(True, "Username", "User", "GroupId='" & EscapeSql(pUserGroupId) & "'", "Username ASC")
             End If
 
-            Return dtuser
+            Return userList
 
         End Function
 
@@ -272,12 +272,11 @@ Namespace Global.IxraLio.UserManagement
 
         Public Sub _SaveUserDepartment(ByVal pUserId As String, ByVal pBez As String)
 
-            Dim changeddept As Integer
             Dim groupId As String = mDb._DbSelectSingleValue("GroupId", "department", "Bez='" & EscapeSql(pBez) & "'")
             Dim hash As New Hashtable
 
             hash.Add("Groupid", groupId)
-            changeddept = mDb._DbUpdate("user", hash, "UserId='" & EscapeSql(pUserId) & "'")
+            mDb._DbUpdate("user", hash, "UserId='" & EscapeSql(pUserId) & "'")
 
         End Sub
 
@@ -292,26 +291,25 @@ Namespace Global.IxraLio.UserManagement
         Public Sub _AddDepartment(ByVal pKuerzel As String, ByVal pBez As String)
 
             Dim hash As New Hashtable
-            Dim isInsert As Boolean
 
             hash.Add("Token", pKuerzel)
             hash.Add("Bez", pBez)
-            isInsert = mDb._DbInsert("department", hash)
+            mDb._DbInsert("department", hash)
 
         End Sub
 
         Public Function _GetDepartmentsBez() As ArrayList
 
-            Dim depatList As ArrayList = mDb._DbSelect(True, "Bez", "department", Nothing, "GroupId ASC")
-            Return depatList
+            Dim deptList As ArrayList = mDb._DbSelect(True, "Bez", "department", Nothing, "GroupId ASC")
+            Return deptList
 
         End Function
 
         Public Function _GetDepartments() As DataTable
 
             Dim colNames() As String = {"Bez", "GroupId", "Token"}
-            Dim DepatInfoList As DataTable = mDb._DbSelect(True, colNames, "department", Nothing, "GroupId ASC")
-            Return DepatInfoList
+            Dim deptInfoList As DataTable = mDb._DbSelect(True, colNames, "department", Nothing, "GroupId ASC")
+            Return deptInfoList
 
         End Function
 
@@ -347,13 +345,12 @@ Namespace Global.IxraLio.UserManagement
         Public Sub _SaveDepartmentChanges(ByVal pToken As String, ByVal pBez As String, ByVal pGroupId As String)
 
             Dim condition As String = "GroupId='" & EscapeSql(pGroupId) & "' "
-            Dim changed As Integer
             Dim hash As New Hashtable
 
             hash.Add("token", pToken)
             hash.Add("Bez", pBez)
 
-            changed = mDb._DbUpdate("department", hash, condition)
+            mDb._DbUpdate("department", hash, condition)
 
         End Sub
 
@@ -392,22 +389,20 @@ Namespace Global.IxraLio.UserManagement
             If accessCheck = String.Empty Then
 
                 Dim hash As New Hashtable
-                Dim inst As Boolean
 
                 hash.Add("ApplicationId", pApplicationId)
                 hash.Add("UserId", pUserId)
                 hash.Add("Access", pAccess)
-                inst = mDb._DbInsert("accessdef", hash)
+                mDb._DbInsert("accessdef", hash)
 
             Else
                 'Speicherung des Zugriffs
                 Dim hash As New Hashtable
-                Dim rows As Integer
 
                 hash.Add("Access", pAccess)
 
                 ' Update der Zugriffe für die Angemeldeten Benutzer
-                rows = mDb._DbUpdate("accessdef", hash, condition)
+                mDb._DbUpdate("accessdef", hash, condition)
             End If
 
         End Sub

@@ -46,8 +46,8 @@ Public Class DataManager
 
 
     Public Function _Select(ByRef pColDefs As Array, pTable As String, pCondition As String, pOrderBy As String) As DataTable
-        Dim mDa As DataTable = mDb._DbSelect(False, pColDefs, pTable, pCondition, pOrderBy)
-        Return mDa
+        Dim mDt As DataTable = mDb._DbSelect(False, pColDefs, pTable, pCondition, pOrderBy)
+        Return mDt
     End Function
 
     Public Function _Select(pColumnName As String, pTable As String, pCondition As String, pOrderBy As String) As ArrayList
@@ -56,8 +56,8 @@ Public Class DataManager
     End Function
 
     Public Function _Select(pExp As String) As DataTable
-        Dim mDa As DataTable = mDb._DbSelect(pExp)
-        Return mDa
+        Dim mDt As DataTable = mDb._DbSelect(pExp)
+        Return mDt
     End Function
 
     Public Function _SelectSingleValue(pExp As String, pTableName As String, pCondition As String) As Object
